@@ -68,7 +68,7 @@ Partial Friend Class MyWindow
 
     Private Sub MyWindow_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
         Try
-            CleanTermination()
+            MyDatabase.CleanTermination()
             InitializeControls()
 
         Catch ex As Exception
@@ -351,7 +351,7 @@ Partial Friend Class MyWindow
             objDBSolutions Is Nothing = False Then Exit Sub
 
         Try
-            CleanTermination()
+            MyDatabase.CleanTermination()
             InitializeControls()
 
             DBParameters(1) = txtDBServer.Text
@@ -365,7 +365,7 @@ Partial Friend Class MyWindow
             SaveParameters(DBParameters, chkWindow.Checked)
 
             Try
-                DBInitialization()
+                MyDatabase.DBInitialization()
                 ' CommandTimeout is in seconds: 100 here for listing databases, 600 later for
                 ' running the script.
                 objCommand.CommandTimeout = 100
@@ -488,7 +488,7 @@ Partial Friend Class MyWindow
 
         Try
             Cursor.Current = Cursors.WaitCursor
-            CleanTermination()
+            MyDatabase.CleanTermination()
             InitializeControls()
 
             btnWindow.Enabled = False
@@ -534,7 +534,7 @@ Partial Friend Class MyWindow
                 If Len(strData) = 0 Then Exit Sub
 
                 SupplyApplication()
-                DBInitialization()
+                MyDatabase.DBInitialization()
                 objCommand.CommandTimeout = 600
                 GetDatabaseStructure(strSQLCode)
 
