@@ -39,7 +39,7 @@ Friend Class TdsSession
                     Case 18 : WritePreLogin()
                     Case 16 : If Not Login(aryData) Then Exit Do
                     Case 1 : Batch(aryData)
-                    Case 6 : WriteDone(&H20, 0)       ' attention: nothing runs in the background
+                    Case 6 : WriteDone(&H20, 0) : SendReply()     ' attention: nothing runs in the background
                 End Select
                 aryData = ReadMessage(bytType)
             Loop
