@@ -84,8 +84,8 @@ Module General
       strAccount = ";Integrated Security=SSPI"
     Else
       ' strAccount starts with a semicolon because it is appended straight after the Initial
-      ' Catalog value.
-      strAccount = ";UID=" & strUsername & ";PWD=" & strPassword
+      ' Catalog value. The builder quotes a name or password that holds a semicolon or a quote.
+      strAccount = ";" & New SqlConnectionStringBuilder With {.UserID = strUsername, .Password = strPassword}.ConnectionString
     End If
 
     ' --------------------------------------------------------- Initialization

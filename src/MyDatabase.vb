@@ -189,6 +189,7 @@ Module MyDatabase
       RemoveHandler objConnect.InfoMessage, AddressOf MessageProcessing
 
     Catch ex As Exception
+      RemoveHandler objConnect.InfoMessage, AddressOf MessageProcessing
       RecordMessage(ex.Source, ex.TargetSite.Name, ex.Message, "MyDatabase / GetDatabaseStructure")
       Throw
     End Try

@@ -580,7 +580,7 @@ Partial Friend Class MyWindow
                 ' -------------------------------------------------------------------------
                 ' find out if this data grid is identified
                 ' -------------------------------------------------------------------------
-                intPosition = InStr(intSearch + 18, strSQLCode, "-- SQLFacts")
+                intPosition = InStr(IIf(intSearch = 0, 1, intSearch + 18), strSQLCode, "-- SQLFacts")
                 If intPosition = 0 Then
                     ' The fallback key is two digits taken from the result set number: result set
                     ' 3 gives 103, and characters 2 and 3 of that give "03".
@@ -647,8 +647,9 @@ Partial Friend Class MyWindow
 
     ''' <summary>
     ''' Writes a header line of column names, then one line per row. Every value is wrapped in
-    ''' double quotes and separated by commas, and DBNull becomes an empty string. The whole text is
-    ''' built in memory and overwrites any existing file. An empty WinPath writes nothing.
+    ''' double quotes, with any double quote in it doubled, and separated by commas, and DBNull
+    ''' becomes an empty string. The whole text is built in memory and overwrites any existing
+    ''' file. An empty WinPath writes nothing.
     ''' </summary>
     Private Sub SaveCSVExcel(ByRef MyTable As DataTable, ByVal FactName As String, ByVal WinPath As String)
         ' ----------------------------------------------------------------------------
@@ -667,7 +668,7 @@ Partial Friend Class MyWindow
                 strComma = String.Empty
                 strValues = String.Empty
                 For intFrom = 0 To intTotal
-                    strComma = strComma & strValues & Chr(34) & MyTable.Columns(intFrom).ColumnName & Chr(34)
+                    strComma = strComma & strValues & Chr(34) & MyTable.Columns(intFrom).ColumnName.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
                     strValues = ","
                 Next
                 strResults = strResults & strComma & ControlChars.CrLf
@@ -677,7 +678,7 @@ Partial Friend Class MyWindow
                     strValues = String.Empty
                     For intFrom = 0 To intTotal
                         ' For example, a row holding 5 and DBNull becomes "5","".
-                        strComma = strComma & strValues & Chr(34) & CStr(IIf(IsDBNull(aryRow(intFrom)), "", aryRow(intFrom))) & Chr(34)
+                        strComma = strComma & strValues & Chr(34) & CStr(IIf(IsDBNull(aryRow(intFrom)), "", aryRow(intFrom))).Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
                         strValues = ","
                     Next
                     strResults = strResults & strComma & ControlChars.CrLf
@@ -700,7 +701,8 @@ Partial Friend Class MyWindow
             End If
 
         Catch ex As Exception
-            HandleProblem(ex.Source, ex.TargetSite.Name, ex.Message, "MyWindow / SaveCSVExcel")
+            RecordMessage(ex.Source, ex.TargetSite.Name, ex.Message, "MyWindow / SaveCSVExcel")
+            Throw
         End Try
     End Sub
 
@@ -812,7 +814,8 @@ Partial Friend Class MyWindow
             End If
 
         Catch ex As Exception
-            HandleProblem(ex.Source, ex.TargetSite.Name, ex.Message, "MyWindow / SaveHTMLPage")
+            RecordMessage(ex.Source, ex.TargetSite.Name, ex.Message, "MyWindow / SaveHTMLPage")
+            Throw
         End Try
     End Sub
 

@@ -4,7 +4,7 @@ Public Class ToolRunTests
     Private Shared Sub MakeShop()
         Query("master", "DROP DATABASE IF EXISTS sqlfacts_run; CREATE DATABASE sqlfacts_run")
         Query("sqlfacts_run", "CREATE TABLE item (id integer PRIMARY KEY, name varchar(20), price numeric(8,2)); " &
-                              "INSERT INTO item VALUES (1, 'pen', 1.50), (2, 'ink', NULL); " &
+                              "INSERT INTO item VALUES (1, 'pen', 1.50), (2, 'ink ""blue""', NULL); " &
                               "CREATE TABLE buyer (id integer, name varchar(20)); " &
                               "CREATE VIEW cheap AS SELECT name FROM item WHERE price < 2")
     End Sub
@@ -51,14 +51,16 @@ Public Class ToolRunTests
         MakeShop()
         Using objWindow As New ProgramWindow()
             Dim strIndex As String = Path.Combine(objWindow.Folder, "Unattended.htm")
-            objWindow.SaveSettings(False, True, True, strIndex, "SQLFacts", "sqlfacts_run", Account, Password)
+            ' A tool whose first marker opens the file.
+            File.WriteAllText(Path.Combine(objWindow.Folder, "Items.sql"), "-- SQLFacts No.07 Items" & ControlChars.CrLf & "SELECT id, name FROM item ORDER BY id;" & ControlChars.CrLf)
+            objWindow.SaveSettings(False, True, True, strIndex, "Items", "sqlfacts_run", Account, Password)
             Dim strSaved As String = File.ReadAllText(objWindow.SettingsFile)
             File.SetAttributes(objWindow.SettingsFile, FileAttributes.ReadOnly)
 
             objWindow.Launch()
             Assert.True(objWindow.WaitForExit(60))
-            Assert.Contains("Tables", File.ReadAllText(strIndex))
-            Assert.Contains("""public"",""item""", File.ReadAllLines(Path.Combine(objWindow.Folder, "SQLFacts", "Fact_01.csv")))
+            Assert.Contains("<a href='Items/Grid_07.htm'>Items</a>", File.ReadAllText(strIndex))
+            Assert.Equal({"""id"",""name""", """1"",""pen""", """2"",""ink """"blue"""""""}, File.ReadAllLines(Path.Combine(objWindow.Folder, "Items", "Grid_07.csv")))
             Assert.Equal(strSaved, File.ReadAllText(objWindow.SettingsFile))
             Assert.True(File.GetAttributes(objWindow.SettingsFile).HasFlag(FileAttributes.ReadOnly))
         End Using
