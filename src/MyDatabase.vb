@@ -186,12 +186,13 @@ Module MyDatabase
       ' This extra pass handles input queued during the last part of the fill and shows the wait
       ' cursor again.
       SupplyApplication()
-      RemoveHandler objConnect.InfoMessage, AddressOf MessageProcessing
 
     Catch ex As Exception
-      RemoveHandler objConnect.InfoMessage, AddressOf MessageProcessing
       RecordMessage(ex.Source, ex.TargetSite.Name, ex.Message, "MyDatabase / GetDatabaseStructure")
       Throw
+
+    Finally
+      RemoveHandler objConnect.InfoMessage, AddressOf MessageProcessing
     End Try
 
   End Sub
