@@ -58,7 +58,7 @@ Module General
     ' Index 0 is never read. The array must hold at least seven elements (0 to 6), or an
     ' IndexOutOfRangeException is raised after strDBServer has already been set.
     strDatabase = DBParameters(2)
-    strUsername = DBParameters(3)
+    strUserName = DBParameters(3)
     strPassword = DBParameters(4)
     strProgram = DBParameters(5)
     ' RecordMessage builds the log path from strWinPath, so this must be set before any error can
@@ -85,7 +85,7 @@ Module General
     Else
       ' strAccount starts with a semicolon because it is appended straight after the Initial
       ' Catalog value. The builder quotes a name or password that holds a semicolon or a quote.
-      strAccount = ";" & New SqlConnectionStringBuilder With {.UserID = strUsername, .Password = strPassword}.ConnectionString
+      strAccount = ";" & New SqlConnectionStringBuilder With {.UserID = strUserName, .Password = strPassword}.ConnectionString
     End If
 
     ' --------------------------------------------------------- Initialization
@@ -234,7 +234,7 @@ Module General
   End Function
 
   ' --------------------------------------------------------------------------------------------- RecordMessage
-  Friend Sub RecordMessage(ByVal MyShort1 As String, ByVal MyShort2 As String, ByVal MyLong1 As String, ByVal MyLong2 As String)
+  Friend Sub RecordMessage(ByVal ErrorSource As String, ByVal ErrorMethod As String, ByVal ErrorMessage As String, ByVal ErrorLocation As String)
 
     ' --------------------------------------------------------- Record Error Routine
     Dim objStream As System.IO.FileStream
@@ -249,8 +249,8 @@ Module General
     objWriter.WriteLine("The following error occurred on " & FormatDate(Now) & " at " & FormatTime(Now))
     ' Each entry is four lines: the timestamp, the location label, the message, and a blank
     ' separator.
-    objWriter.WriteLine(MyLong2)
-    objWriter.WriteLine(MyLong1)
+    objWriter.WriteLine(ErrorLocation)
+    objWriter.WriteLine(ErrorMessage)
     objWriter.WriteLine(String.Empty)
 
     ' --------------------------------------------------------- Close Error File IO

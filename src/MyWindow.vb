@@ -241,11 +241,11 @@ Partial Friend Class MyWindow
     ''' <summary>
     ''' The cursor is reset before the message box so it is not left on the wait cursor.
     ''' </summary>
-    Private Sub HandleProblem(ByVal MyShort1 As String, ByVal MyShort2 As String, ByVal MyLong1 As String, ByVal MyLong2 As String)
+    Private Sub HandleProblem(ByVal ErrorSource As String, ByVal ErrorMethod As String, ByVal ErrorMessage As String, ByVal ErrorLocation As String)
         ' ----------------------------------------------------------------------------
         ' record and report applicatoin error
         ' ----------------------------------------------------------------------------
-        RecordMessage(MyShort1, MyShort2, MyLong1, MyLong2)
+        RecordMessage(ErrorSource, ErrorMethod, ErrorMessage, ErrorLocation)
 
         Cursor.Current = Cursors.Default
         MessageBox.Show("An error has occurred. Please send the Errors.log file to Evbetro." & Space(3), strMessages, MessageBoxButtons.OK, MessageBoxIcon.Error)
