@@ -4,8 +4,8 @@ Imports System.Text
 
 Partial Friend Class MyWindow
 
-    Friend strWinPath As String
-    Friend strWonPath As String
+    Friend strPagePath As String
+    Friend strSettingsPath As String
     Friend strSQLCode As String
     Friend strMessages As String
     ''' <summary>
@@ -36,8 +36,8 @@ Partial Friend Class MyWindow
         strSQLCode = String.Empty
         strMessages = My.Resources.Messages
 
-        strWinPath = Path.Combine(strPath, strProduct & ".sql")
-        strWonPath = Path.Combine(strPath, strProduct & ".dat")
+        strPagePath = Path.Combine(strPath, strProduct & ".sql")
+        strSettingsPath = Path.Combine(strPath, strProduct & ".dat")
 
         Try
             LoadSettings()
@@ -111,7 +111,7 @@ Partial Friend Class MyWindow
     ''' <summary>
     ''' The defaults are written straight away, so the next start finds a settings file.
     ''' </summary>
-    Private Sub LeadSettings()
+    Private Sub DefaultSettings()
         ' ----------------------------------------------------------------------------
         ' establish the default parameters and save them
         ' ----------------------------------------------------------------------------
@@ -138,11 +138,11 @@ Partial Friend Class MyWindow
         ' ----------------------------------------------------------------------------
         ' grab the starting parameters from the application .ini file
         ' ----------------------------------------------------------------------------
-        If Not File.Exists(strWonPath) Then
-            LeadSettings()
+        If Not File.Exists(strSettingsPath) Then
+            DefaultSettings()
 
         Else
-            objAttributes = File.GetAttributes(strWonPath)
+            objAttributes = File.GetAttributes(strSettingsPath)
             ' A read-only settings file turns on unattended mode. The run starts from
             ' MyWindow_Load, output goes to the saved path with no dialog, the settings file is
             ' never rewritten, and the window closes after a successful run.
@@ -152,7 +152,7 @@ Partial Friend Class MyWindow
             Dim MyStream As FileStream
             Dim MyReader As StreamReader
 
-            MyStream = New FileStream(strWonPath, FileMode.Open, FileAccess.Read)
+            MyStream = New FileStream(strSettingsPath, FileMode.Open, FileAccess.Read)
             MyReader = New StreamReader(MyStream)
             Try
                 ' These lines must follow the order SaveSettings writes them. The check boxes are
@@ -164,7 +164,7 @@ Partial Friend Class MyWindow
                 chkUserName.Checked = MyReader.ReadLine
                 chkPassword.Checked = MyReader.ReadLine
 
-                strWinPath = MyReader.ReadLine
+                strPagePath = MyReader.ReadLine
                 txtCodeFile.Text = MyReader.ReadLine
                 txtDBServer.Text = MyReader.ReadLine
                 txtDatabase.Text = MyReader.ReadLine
@@ -183,7 +183,7 @@ Partial Friend Class MyWindow
                 MyStream.Close()
                 MyStream = Nothing
 
-                LeadSettings()
+                DefaultSettings()
             End Try
         End If
     End Sub
@@ -197,14 +197,14 @@ Partial Friend Class MyWindow
         ' The stream is opened outside the Try. A file that cannot be opened for writing, such as
         ' a read-only one, raises to the caller and never reaches RecordMessage. FileMode.Create
         ' replaces the whole file.
-        MyStream = New FileStream(strWonPath, FileMode.Create, FileAccess.Write)
+        MyStream = New FileStream(strSettingsPath, FileMode.Create, FileAccess.Write)
         MyWriter = New StreamWriter(MyStream)
         Try
             MyWriter.WriteLine(CStr(chkWindow.Checked))
             MyWriter.WriteLine(CStr(chkUserName.Checked))
             MyWriter.WriteLine(CStr(chkPassword.Checked))
 
-            MyWriter.WriteLine(strWinPath)
+            MyWriter.WriteLine(strPagePath)
             MyWriter.WriteLine(txtCodeFile.Text)
             MyWriter.WriteLine(txtDBServer.Text)
             MyWriter.WriteLine(txtDatabase.Text)
@@ -505,13 +505,13 @@ Partial Friend Class MyWindow
             ' get the structures ready
             ' ------------------------------------------------------------------------------
             If strLocked = "Y" Then
-                strData = strWinPath
+                strData = strPagePath
 
             Else
                 dlgSaveFile.DefaultExt = "htm"
                 dlgSaveFile.Filter = "Web Page (*.htm)|*.htm"
                 dlgSaveFile.Title = "Save Tool Grids As HTML Pages"
-                dlgSaveFile.InitialDirectory = Path.GetDirectoryName(strWinPath)
+                dlgSaveFile.InitialDirectory = Path.GetDirectoryName(strPagePath)
                 dlgSaveFile.RestoreDirectory = True
                 dlgSaveFile.FileName = strProduct
                 ' Exit Sub inside this Try still runs the Finally below, so the button is enabled
@@ -615,7 +615,7 @@ Partial Friend Class MyWindow
             ' -----------------------------------------------------------------------------
             ' get the general grid written
             ' -----------------------------------------------------------------------------
-            strWinPath = strData
+            strPagePath = strData
             SaveHTMLPage(tblList, strDBServer & " - " & strDatabase, strData, link3)
 
             ' -----------------------------------------------------------------------------
