@@ -23,7 +23,6 @@ Partial Friend Class MyWindow
     Private Sub MyWindow_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strProduct As String = Application.ProductName
         Dim strPath As String = Application.StartupPath
-        Dim intLength As Integer
 
         DBParameters(1) = String.Empty
         DBParameters(2) = String.Empty
@@ -45,8 +44,7 @@ Partial Friend Class MyWindow
             Dim strData As String = txtDatabase.Text
             ' Until the combo is entered, it holds only the saved database name or a prompt.
             ' DropDownList allows no free text, so one item is added and selected.
-            intLength = Len(strData)
-            If intLength > 0 Then
+            If Len(strData) > 0 Then
                 cboDatabase.Items.Clear()
                 cboDatabase.Items.Add(strData)
                 cboDatabase.SelectedIndex = 0
@@ -418,9 +416,9 @@ Partial Friend Class MyWindow
         ' ----------------------------------------------------------------------------
         ' process the specific window format and presentation
         ' ----------------------------------------------------------------------------
-        Dim strProduct As String = Application.ProductName
+        Dim strTool As String
         Dim strPath As String = Application.StartupPath
-        Dim strFactPath As String
+        Dim strToolPath As String
         Dim strData As String = String.Empty
 
         Dim intFact As Integer = 0
@@ -432,7 +430,6 @@ Partial Friend Class MyWindow
         Dim strKey As String
         Dim tblFact As DataTable
         Dim aryRow As DataRow
-        Dim dsSet As DataSet
         Dim tblList As DataTable
 
         Dim strLinkFile As String
@@ -445,10 +442,10 @@ Partial Friend Class MyWindow
         ' -------------------------------------------------------------------------------------------
         ' retrieve code from data file
         ' -------------------------------------------------------------------------------------------
-        strProduct = txtCodeFile.Text
-        strFactPath = Path.Combine(strPath, strProduct & ".sql")
+        strTool = txtCodeFile.Text
+        strToolPath = Path.Combine(strPath, strTool & ".sql")
         Try
-            Dim MyStream As FileStream = New FileStream(strFactPath, FileMode.Open, FileAccess.Read)
+            Dim MyStream As FileStream = New FileStream(strToolPath, FileMode.Open, FileAccess.Read)
             Dim MyReader As StreamReader = New StreamReader(MyStream)
 
             strSQLCode = MyReader.ReadToEnd()
@@ -513,7 +510,7 @@ Partial Friend Class MyWindow
                 dlgSaveFile.Title = "Save Tool Grids As HTML Pages"
                 dlgSaveFile.InitialDirectory = Path.GetDirectoryName(strPagePath)
                 dlgSaveFile.RestoreDirectory = True
-                dlgSaveFile.FileName = strProduct
+                dlgSaveFile.FileName = strTool
                 ' Exit Sub inside this Try still runs the Finally below, so the button is enabled
                 ' again. The same applies at the empty-path check further down.
                 If dlgSaveFile.ShowDialog() = Windows.Forms.DialogResult.Cancel Then
@@ -547,25 +544,24 @@ Partial Friend Class MyWindow
             ' ------------------------------------------------------------------------------
             ' create the fact subdirectory
             ' ------------------------------------------------------------------------------
-            My.Computer.FileSystem.CreateDirectory(Path.Combine(Path.GetDirectoryName(strData), strProduct))
+            My.Computer.FileSystem.CreateDirectory(Path.Combine(Path.GetDirectoryName(strData), strTool))
 
             ' -----------------------------------------------------------------------------
             ' write out the file data: assign the static things
             ' -----------------------------------------------------------------------------
-            Dim link1 As String = IIf(strProduct = strMessages, "Fact", "Grid")
-            Dim link2 As String = "Rows"
-            Dim link3 As String = "Name"
-            strLinkFile = link1 & "_"
+            Dim strKeyColumn As String = IIf(strTool = strMessages, "Fact", "Grid")
+            Dim strRowsColumn As String = "Rows"
+            Dim strNameColumn As String = "Name"
+            strLinkFile = strKeyColumn & "_"
 
             ' ------------------------------------------------------------------------------------
             ' start at the beginning
             ' ------------------------------------------------------------------------------------
-            dsSet = objDataSet
-            intFact = dsSet.Tables.Count
+            intFact = objDataSet.Tables.Count
             tblList = New DataTable()
-            tblList.Columns.Add(link1, Type.GetType("System.String"))
-            tblList.Columns.Add(link2, Type.GetType("System.Int32"))
-            tblList.Columns.Add(link3, Type.GetType("System.String"))
+            tblList.Columns.Add(strKeyColumn, Type.GetType("System.String"))
+            tblList.Columns.Add(strRowsColumn, Type.GetType("System.Int32"))
+            tblList.Columns.Add(strNameColumn, Type.GetType("System.String"))
 
             ' -----------------------------------------------------------------------------
             ' walk thru the collection of datatables in the dataset
@@ -575,7 +571,7 @@ Partial Friend Class MyWindow
             ' Result set numbers start at 1, while Tables is indexed from 0. With no result sets,
             ' the index page holds only its heading rows.
             For intFrom = 1 To intFact
-                tblFact = dsSet.Tables(intFrom - 1)
+                tblFact = objDataSet.Tables(intFrom - 1)
 
                 ' -------------------------------------------------------------------------
                 ' find out if this data grid is identified
@@ -585,7 +581,7 @@ Partial Friend Class MyWindow
                     ' The fallback key is two digits taken from the result set number: result set
                     ' 3 gives 103, and characters 2 and 3 of that give "03".
                     strKey = Mid(intFrom + 100, 2, 2)
-                    strFact = strProduct & " / " & strLinkFile & strKey
+                    strFact = strTool & " / " & strLinkFile & strKey
 
                 Else
                     ' For a marker at position p, the characters at p+15 and p+16 become the key.
@@ -596,27 +592,27 @@ Partial Friend Class MyWindow
                     intSearch = intPosition
                 End If
                 aryRow = tblList.NewRow
-                aryRow.Item(link1) = strKey
-                aryRow.Item(link2) = tblFact.Rows.Count
+                aryRow.Item(strKeyColumn) = strKey
+                aryRow.Item(strRowsColumn) = tblFact.Rows.Count
                 ' The Name column holds a finished anchor whose parts are encoded here. The column
                 ' is passed as MarkupColumn below, so SaveHTMLPage writes it without encoding it
                 ' again. The href is relative, so the index page must stay beside the tool
                 ' subfolder.
-                aryRow.Item(link3) = "<a href='" & WebUtility.HtmlEncode(strProduct & "/" & strLinkFile & strKey & ".htm") & "'>" & WebUtility.HtmlEncode(strFact) & "</a>"
+                aryRow.Item(strNameColumn) = "<a href='" & WebUtility.HtmlEncode(strTool & "/" & strLinkFile & strKey & ".htm") & "'>" & WebUtility.HtmlEncode(strFact) & "</a>"
                 tblList.Rows.Add(aryRow)
 
                 ' -------------------------------------------------------------------------
                 ' get the related grid data written
                 ' -------------------------------------------------------------------------
-                SaveCSVExcel(tblFact, strFact, Path.Combine(Path.Combine(Path.GetDirectoryName(strData), strProduct), strLinkFile & strKey & ".csv"))
-                SaveHTMLPage(tblFact, strFact, Path.Combine(Path.Combine(Path.GetDirectoryName(strData), strProduct), strLinkFile & strKey & ".htm"))
+                SaveCSVExcel(tblFact, strFact, Path.Combine(Path.Combine(Path.GetDirectoryName(strData), strTool), strLinkFile & strKey & ".csv"))
+                SaveHTMLPage(tblFact, strFact, Path.Combine(Path.Combine(Path.GetDirectoryName(strData), strTool), strLinkFile & strKey & ".htm"))
             Next
 
             ' -----------------------------------------------------------------------------
             ' get the general grid written
             ' -----------------------------------------------------------------------------
             strPagePath = strData
-            SaveHTMLPage(tblList, strDBServer & " - " & strDatabase, strData, link3)
+            SaveHTMLPage(tblList, strDBServer & " - " & strDatabase, strData, strNameColumn)
 
             ' -----------------------------------------------------------------------------
             ' close the window or save the control file
