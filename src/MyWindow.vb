@@ -653,31 +653,31 @@ Partial Friend Class MyWindow
         ' ----------------------------------------------------------------------------
         Dim intFrom As Integer
         Dim intTotal As Integer = MyTable.Columns.Count - 1
-        Dim strValues As String = String.Empty
         Dim strComma As String = String.Empty
+        Dim strLine As String = String.Empty
         Dim strResults As String = String.Empty
 
         Try
             If Len(WinPath) > 0 Then
                 Me.Refresh()
                 Cursor.Current = Cursors.WaitCursor
+                strLine = String.Empty
                 strComma = String.Empty
-                strValues = String.Empty
                 For intFrom = 0 To intTotal
-                    strComma = strComma & strValues & Chr(34) & MyTable.Columns(intFrom).ColumnName.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
-                    strValues = ","
+                    strLine = strLine & strComma & Chr(34) & MyTable.Columns(intFrom).ColumnName.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
+                    strComma = ","
                 Next
-                strResults = strResults & strComma & ControlChars.CrLf
+                strResults = strResults & strLine & ControlChars.CrLf
 
                 For Each aryRow As DataRow In MyTable.Rows
+                    strLine = String.Empty
                     strComma = String.Empty
-                    strValues = String.Empty
                     For intFrom = 0 To intTotal
                         ' For example, a row holding 5 and DBNull becomes "5","".
-                        strComma = strComma & strValues & Chr(34) & CStr(IIf(IsDBNull(aryRow(intFrom)), "", aryRow(intFrom))).Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
-                        strValues = ","
+                        strLine = strLine & strComma & Chr(34) & CStr(IIf(IsDBNull(aryRow(intFrom)), "", aryRow(intFrom))).Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34)
+                        strComma = ","
                     Next
-                    strResults = strResults & strComma & ControlChars.CrLf
+                    strResults = strResults & strLine & ControlChars.CrLf
                 Next
 
                 ' ----------------------------------------------------------------------------
