@@ -327,7 +327,7 @@ Partial Friend Class MyWindow
         ' ----------------------------------------------------------------------------
         ' establish a connection and retrieve the associated database list
         ' ----------------------------------------------------------------------------
-        Dim drwDBSoltion As DataRowView
+        Dim drwDBSolution As DataRowView
         Dim strSolution As String
         Dim strDatabase As String = txtDatabase.Text
         Dim intCount As Integer = 0
@@ -379,8 +379,8 @@ Partial Friend Class MyWindow
 
             If objDBSolutions.DefaultView.Count > 0 Then
                 cboDatabase.Items.Clear()
-                For Each drwDBSoltion In objDBSolutions.DefaultView
-                    strSolution = drwDBSoltion("ItemName")
+                For Each drwDBSolution In objDBSolutions.DefaultView
+                    strSolution = drwDBSolution("ItemName")
                     If strSolution = strDatabase Then
                         ' Items.Count before the Add is the index the previously chosen database
                         ' will take. This holds because DefaultView is sorted by ItemName, the
