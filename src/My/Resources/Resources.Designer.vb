@@ -46,7 +46,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up a localized string similar to Cannot invoke a class member because the library has not yet been referenced. It must be referenced before classes can be called..
+        '''  Looks up a localized string similar to SQLFacts.
         '''</summary>
         Friend ReadOnly Property Messages() As String
             Get
